@@ -51,7 +51,7 @@ Public Class Form1
         DVTSID.SystemColorMode = BackGroundChannel.ColorMode.GrayScale
         ' The logo is read from the program's own folder, and the Bitmap constructor throws if the
         ' file is missing.
-        Dim bm As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName) + "\\Wirelez.gif")
+        Dim bm As New Bitmap(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName), "Wirelez.gif"))
         PictureBox2.Width = bm.Width
         PictureBox2.Height = bm.Height
         PictureBox2.Image = bm
@@ -97,6 +97,7 @@ Public Class Form1
         Else
             DVTSID.Disconnect()
             btConnect.Text = "Connect"
+            cmbSystems_SelectedValueChanged(cmbSystems, EventArgs.Empty)
             'Try Killing the resources here.
             tbIPAddress.Enabled = True
             DVTSID.Dispose()
@@ -190,7 +191,6 @@ Public Class Form1
                     DeleteObject(hDest)
                     DeleteDC(hSrc)
                     DeleteDC(hbit.hMemoryDC)
-                    bmp.Dispose()
 
                 Case Else
                     Dim bAryI() As Short = DVTSID.GetImageBytes()
@@ -300,10 +300,11 @@ Public Class Form1
     ''' This field is loaded when the form is constructed, so a missing ColorSixteenth.bmp fails
     ''' before the form shows.
     ''' </summary>
-    Dim b As New Bitmap(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName) + "\\ColorSixteenth.bmp")
+    Dim b As New Bitmap(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName), "ColorSixteenth.bmp"))
 
     Private Sub br_BrowseAck(ByVal NumSys As Integer, ByVal systems() As SIS) Handles br.BrowseAck
         cmbSystems.Items.Clear()
+        cmbSystems_SelectedValueChanged(cmbSystems, EventArgs.Empty)
 
         listSys = systems
 
@@ -319,7 +320,8 @@ Public Class Form1
     End Sub
 
     Private Sub cmbSystems_SelectedValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbSystems.SelectedValueChanged
-        btConnect.Enabled = True
+        ' Enabled only while a system is picked, or while connected so that it can disconnect.
+        btConnect.Enabled = cmbSystems.SelectedIndex >= 0 Or btConnect.Text <> "Connect"
     End Sub
 
 End Class

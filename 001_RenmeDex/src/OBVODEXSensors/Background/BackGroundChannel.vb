@@ -316,6 +316,7 @@ Partial Public Class BackGroundChannel
         cmdstr(1) = cmd_B("DI")
         cmdstr(2) = cmd_BAI()
         cmdstr(3) = cmd_B("+")
+        If Not pIsConnected Then Exit Function
         For i As Integer = 0 To 3
             SendCommand(cmdstr(i))
         Next
@@ -1155,7 +1156,7 @@ Partial Public Class BackGroundChannel
             If chanAvailable > pPacketBuffer.spaceAvailable Then
                 'BufferFull Error
                 RaiseEvent DebugInfo("Buffer Full")
-                Exit Sub
+                chanAvailable = pPacketBuffer.spaceAvailable - 1 ' read what fits
             End If
 
             If chanAvailable > 0 And chanAvailable < pPacketBuffer.spaceAvailable Then
@@ -1335,7 +1336,7 @@ Partial Public Class BackGroundChannel
 
     Private Function SendCommand(ByVal cmdStr As String) As Integer
         Dim cmdBytes() As Byte
-        cmdBytes = System.Text.Encoding.Default.GetBytes(cmdStr)
+        cmdBytes = System.Text.Encoding.GetEncoding("ISO-8859-1").GetBytes(cmdStr)
         Console.WriteLine("SendCommand->cmdStr: " + OBVODEXCmdBuf.BinaryToHex(cmdStr))
 
         pbgSocket.Send(cmdBytes)

@@ -1,0 +1,74 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading.Tasks
+Imports GDIInternals.OpenNETCF.GDIInternals
+Imports RenmeDex.OBVODEXSensors.Background
+Imports RenmeDex.OBVODEXSensors.GDI.DVTGDI
+Imports Xunit
+
+Public Class ChannelTests
+
+    <Fact>
+    Public Sub StartAndResolutionSendTheFramedCommands()
+        Using pair As New ChannelPair
+            pair.Channel.StartBackgroundImageTransfers()
+            Assert.Equal("AA000342530D" & "AA000F42414900000000028001E00202000D" & "AA0013426D00000064000000010000012C000000000D" &
+                         "AA00044274000D" & "AA0003422B0D", pair.Received())
+            pair.Channel.Resolution = BackGroundChannel.ResolutionType.Quarter
+            Assert.Equal("AA0003422D0D" & "AA00044244490D" & "AA000F42414900000000028001E00101000D" & "AA0003422B0D", pair.Received())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PacketsAreFoundAfterNoiseAndWaitForTheirRest()
+        Using pair As New ChannelPair
+            Dim messages As New List(Of String)
+            AddHandler pair.Channel.DebugInfo, Sub(s) messages.Add(s)
+            Dim unknown() As Byte = Packet(&H77, 1, 2, 3)
+            pair.Peer.Send(New Byte() {1, 2, 13}.Concat(unknown.Take(4)).ToArray)
+            Assert.False(WaitFor(Function() messages.Count > 0, 1))
+            pair.Peer.Send(unknown.Skip(4).ToArray)
+            Assert.True(WaitFor(Function() messages.Count > 0))
+            Assert.StartsWith("GetBGLine->WrongPacket: 119 ", Assert.Single(messages))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ABurstLargerThanTheBufferIsReadThrough()
+        Using pair As New ChannelPair
+            pair.Channel.Resolution = BackGroundChannel.ResolutionType.Full
+            Dim images As Integer = 0
+            Dim messages As New List(Of String)
+            AddHandler pair.Channel.OnImage, Sub(id) images += 1
+            AddHandler pair.Channel.DebugInfo, Sub(s) messages.Add(s)
+            ' Two 256 x 256 gray images, pixel i = i Mod 251, at once.
+            Dim image As New List(Of Byte)(ImageHeader(255, 255, 4))
+            For start As Integer = 0 To 65535 Step 4096
+                image.AddRange(Packet(&H12, New Byte() {0, 0, 0, 1}.Concat(Enumerable.Range(start, 4096).Select(Function(i) CByte(i Mod 251))).ToArray))
+            Next
+            image.AddRange(Packet(&H11, 0, 0, 0, 1).Concat(Packet(&H15, 0, 0, 0, 1)))
+            Dim sending As Task = Task.Run(Sub() pair.Peer.Send(image.Concat(image).ToArray))
+            Threading.Thread.Sleep(300)
+            Assert.True(WaitFor(Function() images = 2))
+            Assert.Contains("Buffer Full", messages)
+            Dim bgr() As Byte = pair.Channel.GetImage24BPPByteArray()
+            Assert.Equal({CByte(65535 Mod 251), CByte(65535 Mod 251)}, {bgr(3 * 65535), bgr(3 * 65535 + 2)})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CreateBitmapReadsEvenRowsAndStretchBltScalesThem()
+        ' One pixel a row, padded to 4 bytes: blue above red.
+        Dim hSrc As Integer = CreateCompatibleDC(0)
+        Dim hBmp As Integer = CreateBitmap(1, 2, 1, 24, New Byte() {255, 0, 0, 0, 0, 0, 255, 0})
+        Assert.Equal(0, SelectObject(hSrc, hBmp))
+        Using target As New Bitmap(2, 4)
+            Dim mem As InMemoryBitmap = BitmapHandler.GetInMemoryBitmap(target)
+            StretchBlt(mem.hMemoryDC, 0, 0, mem.cx, mem.cy, hSrc, 0, 0, 1, 2, Form1.SRCCOPY)
+            Assert.Equal(hBmp, SelectObject(hSrc, 0))
+            Assert.True(DeleteObject(hBmp) And DeleteDC(hSrc) And DeleteDC(mem.hMemoryDC))
+            Assert.Equal(Color.Blue.ToArgb, target.GetPixel(1, 1).ToArgb)
+            Assert.Equal(Color.Red.ToArgb, target.GetPixel(0, 3).ToArgb)
+        End Using
+    End Sub
+End Class
