@@ -13,6 +13,7 @@ Public Class Browser
     Public Event BrowseAck(ByVal NumSys As Integer, ByVal systems() As SIS)
 
     Private pPort As Integer = 3246
+    Private pAddress As IPAddress
     Private pSocket As Socket
     Private pContext As SynchronizationContext
     Private pSystems As New List(Of SIS)
@@ -21,7 +22,9 @@ Public Class Browser
         pContext = If(SynchronizationContext.Current, New SynchronizationContext)
         pSocket = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
         pSocket.EnableBroadcast = True
-        pSocket.Bind(New IPEndPoint(IPAddress.Any, 0))
+        pAddress = IPAddress.Parse(ConfigurationManager.AppSettings("BrowseAddress"))
+        ' Kept on this machine while the setting names a loopback address.
+        pSocket.Bind(New IPEndPoint(If(IPAddress.IsLoopback(pAddress), IPAddress.Loopback, IPAddress.Any), 0))
         BeginReceive()
     End Sub
 
@@ -29,8 +32,7 @@ Public Class Browser
         SyncLock pSystems
             pSystems.Clear()
         End SyncLock
-        Dim address As IPAddress = IPAddress.Parse(ConfigurationManager.AppSettings("BrowseAddress"))
-        pSocket.SendTo(Encoding.ASCII.GetBytes("BROWSE" & vbCr), New IPEndPoint(address, pPort))
+        pSocket.SendTo(Encoding.ASCII.GetBytes("BROWSE" & vbCr), New IPEndPoint(pAddress, pPort))
     End Sub
 
     Private Sub BeginReceive()
