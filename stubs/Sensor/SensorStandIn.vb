@@ -176,9 +176,9 @@ Module SensorStandIn
         Dim cols As Integer = (x2 - x1 + 1) \ (req.SkipCols + 1), rows As Integer = (y2 - y1 + 1) \ (req.SkipRows + 1)
         Dim out As New MemoryStream
         AddPacket(out, &H0, Big(id, 4), Big(Environment.TickCount, 4), Big(0, 2))
+        Dim window() As Byte = Big(x1, 2).Concat(Big(y1, 2)).Concat(Big(x2, 2)).Concat(Big(y2, 2)).ToArray
         Dim formats() As Integer = If(req.Color, New Integer() {1, 2, 3}, New Integer() {4})
         For plane As Integer = 0 To formats.Length - 1
-            Dim window() As Byte = Big(x1, 2).Concat(Big(y1, 2)).Concat(Big(x2, 2)).Concat(Big(y2, 2)).ToArray
             AddPacket(out, &H10, Big(id, 4), window, New Byte(0) {}, Big(formats(plane), 2), Big(plane, 2), New Byte(3) {}, _
                       window, New Byte(2) {}, New Byte(0) {}, Big(0, 2), Big(ImagerWidth, 2), Big(ImagerHeight, 2))
             Dim pixels(cols * rows - 1) As Byte
