@@ -81,9 +81,9 @@ Public Class Form1
             DVTSID.Connect()
 
             ' The new channel replaces the one made at load, so resolution and color mode are set
-            ' again on it before transfers start.
-            DVTSID.Resolution = BackGroundChannel.ResolutionType.Sixteenth
-            DVTSID.SystemColorMode = BackGroundChannel.ColorMode.GrayScale
+            ' again on it before transfers start, through the menu handlers so that the ticks show them.
+            MenuResolution16_Click(MenuResolution16, EventArgs.Empty)
+            MenuColorModeGrayscale_Click(MenuColorModeGrayscale, EventArgs.Empty)
             DVTSID.StartBackgroundImageTransfers()
             ' The placeholder bitmap stays on screen until the first OnImage arrives.
             PictureBox1.Width = b.Width

@@ -91,6 +91,7 @@ Module SensorStandIn
 
     ' One connection: commands are read on their own thread while images go out on this one.
     Private Sub Serve(ByVal client As TcpClient)
+        client.SendBufferSize = 32768   ' small, as a device's, so that images follow the last command
         Dim stream As NetworkStream = client.GetStream()
         Dim req As New Request
         Dim reader As New Thread(Sub() ReadCommands(client, req))

@@ -57,6 +57,27 @@ Public Class ChannelTests
     End Sub
 
     <Fact>
+    Public Sub ArrivingImagesSetHowTheyAreDrawnButCommandNothing()
+        Using pair As New ChannelPair
+            Dim images As Integer = 0
+            AddHandler pair.Channel.OnImage, Sub(id) images += 1
+            ' One pixel (window 0..2 at skip 2): red 10, green 20, blue 30, then a gray 40.
+            Dim color As New List(Of Byte)
+            For format As Byte = 1 To 3
+                color.AddRange(ImageHeader(2, 2, format).Concat(Packet(&H12, 0, 0, 0, 1, CByte(10 * format))).Concat(Packet(&H11, 0, 0, 0, 1)))
+            Next
+            pair.Peer.Send(color.Concat(Packet(&H15, 0, 0, 0, 1)).ToArray)
+            Assert.True(WaitFor(Function() images = 1))
+            Assert.Equal({CByte(30), CByte(20), CByte(10)}, pair.Channel.GetImage24BPPByteArray().Take(3))
+            pair.Peer.Send(ImageHeader(2, 2, 4).Concat(Packet(&H12, 0, 0, 0, 1, 40)).Concat(Packet(&H11, 0, 0, 0, 1)).Concat(Packet(&H15, 0, 0, 0, 1)).ToArray)
+            Assert.True(WaitFor(Function() images = 2))
+            Assert.Equal({CByte(40), CByte(40), CByte(40)}, pair.Channel.GetImage24BPPByteArray().Take(3))
+            Threading.Thread.Sleep(200)
+            Assert.Equal(0, pair.Peer.Available)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CreateBitmapReadsEvenRowsAndStretchBltScalesThem()
         ' One pixel a row, padded to 4 bytes: blue above red.
         Dim hSrc As Integer = CreateCompatibleDC(0)

@@ -143,11 +143,15 @@ Public Class JobTests
         Dim f As Form1 = Connected("Beta 1002")
         Try
             NextImage(f)
+            f.MenuResolutionFull.PerformClick()
+            f.MenuColorModeColor.PerformClick()
             f.btConnect.PerformClick()
             Assert.Equal("Connect", f.btConnect.Text)
             f.MenuResolution64.PerformClick()
             f.btConnect.PerformClick()
             Assert.Equal("Disconnect", f.btConnect.Text)
+            ' The ticks show what the new channel was set to.
+            Assert.Equal({"Grayscale", "Sixteenth"}, {f.MenuColorMode, f.MenuResolution}.SelectMany(Function(m) m.MenuItems.Cast(Of MenuItem)).Where(Function(m) m.Checked).Select(Function(m) m.Text))
             Assert.Equal(Color.FromArgb(225, 225, 225), NextImage(f).GetPixel(120, 90))
         Finally
             Close(f)

@@ -664,8 +664,11 @@ Partial Public Class BackGroundChannel
         pCCDWidth = PeekInt16(pPacketBuffer.head + 38)
         pCCDHeight = PeekInt16(pPacketBuffer.head + 40)
 
+        ' The images that arrive set how they are drawn; only the menu commands the sensor.
         If pImageFormat = 1 Then
-            If Not Me.SystemColorMode = ColorMode.Color Then Me.SystemColorMode = ColorMode.Color
+            pSystemColorMode = ColorMode.Color
+        ElseIf pImageFormat = 4 Then
+            pSystemColorMode = ColorMode.GrayScale
         End If
 
 
