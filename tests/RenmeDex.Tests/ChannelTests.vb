@@ -61,15 +61,13 @@ Public Class ChannelTests
         Using pair As New ChannelPair
             Dim images As Integer = 0
             AddHandler pair.Channel.OnImage, Sub(id) images += 1
-            ' One pixel (window 0..2 at skip 2): red 10, green 20, blue 30, then a gray 40.
-            Dim color As New List(Of Byte)
-            For format As Byte = 1 To 3
-                color.AddRange(ImageHeader(2, 2, format).Concat(Packet(&H12, 0, 0, 0, 1, CByte(10 * format))).Concat(Packet(&H11, 0, 0, 0, 1)))
-            Next
-            pair.Peer.Send(color.Concat(Packet(&H15, 0, 0, 0, 1)).ToArray)
+            ' One pixel (window 0..2 at skip 2) a plane: red 10, green 20, blue 30, then a gray 40.
+            Dim plane = Function(format As Byte, value As Byte) ImageHeader(2, 2, format).Concat(Packet(&H12, 0, 0, 0, 1, value)).Concat(Packet(&H11, 0, 0, 0, 1))
+            Dim endImage() As Byte = Packet(&H15, 0, 0, 0, 1)
+            pair.Peer.Send(plane(1, 10).Concat(plane(2, 20)).Concat(plane(3, 30)).Concat(endImage).ToArray)
             Assert.True(WaitFor(Function() images = 1))
             Assert.Equal({CByte(30), CByte(20), CByte(10)}, pair.Channel.GetImage24BPPByteArray().Take(3))
-            pair.Peer.Send(ImageHeader(2, 2, 4).Concat(Packet(&H12, 0, 0, 0, 1, 40)).Concat(Packet(&H11, 0, 0, 0, 1)).Concat(Packet(&H15, 0, 0, 0, 1)).ToArray)
+            pair.Peer.Send(plane(4, 40).Concat(endImage).ToArray)
             Assert.True(WaitFor(Function() images = 2))
             Assert.Equal({CByte(40), CByte(40), CByte(40)}, pair.Channel.GetImage24BPPByteArray().Take(3))
             Threading.Thread.Sleep(200)
