@@ -78,7 +78,13 @@ Public Class Form1
             ' The combo index lines up with listSys because BrowseAck adds the items in array
             ' order; the button is enabled only after a selection.
             DVTSID = New RenmeDex.OBVODEXSensors.Background.BackGroundChannel(listSys(cmbSystems.SelectedIndex).m_strIP)
-            DVTSID.Connect()
+            ' A sensor that cannot be reached is named, and the button stays Connect.
+            Try
+                DVTSID.Connect()
+            Catch ex As Exception
+                MessageBox.Show(ex.Message, Me.Text)
+                Exit Sub
+            End Try
 
             ' The new channel replaces the one made at load, so resolution and color mode are set
             ' again on it before transfers start, through the menu handlers so that the ticks show them.
@@ -216,7 +222,7 @@ Public Class Form1
             Dim maxDebugLength As Integer = 1000
 
             ' Newest text goes on top, so cutting to 1000 characters drops the oldest lines.
-            Dim NewText As String = "OnImage Exception " & vbCrLf & txDebug.Text
+            Dim NewText As String = "OnImage Exception " & x.Message & vbCrLf & txDebug.Text
             If NewText.Length > maxDebugLength Then
                 NewText = NewText.Substring(0, maxDebugLength)
             End If

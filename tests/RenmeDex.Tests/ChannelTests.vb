@@ -76,6 +76,60 @@ Public Class ChannelTests
     End Sub
 
     <Fact>
+    Public Sub TheImageGettersGiveThePixelsReceivedInBothSizes()
+        Using pair As New ChannelPair
+            pair.Channel.Resolution = BackGroundChannel.ResolutionType.Full
+            Dim images As Integer = 0
+            AddHandler pair.Channel.OnImage, Sub(id) images += 1
+            ' One column of two rows (24-bit rows are padded to 4 bytes): gray 100, 200 first.
+            Dim plane = Function(format As Byte, top As Byte, bottom As Byte) ImageHeader(0, 1, format).Concat(Packet(&H12, 0, 0, 0, 1, top, bottom)).Concat(Packet(&H11, 0, 0, 0, 1))
+            Dim endImage() As Byte = Packet(&H15, 0, 0, 0, 1)
+            pair.Peer.Send(plane(4, 100, 200).Concat(endImage).ToArray)
+            Assert.True(WaitFor(Function() images = 1))
+            Assert.Equal({CByte(200), CByte(200), CByte(200)}, pair.Channel.GetImage24BPPBytes().Skip(4).Take(3))
+            ' In CCD size the window lies at its place in the 640 x 480 CCD.
+            pair.Channel.GetImageMode = BackGroundChannel.TransferMode.CCDSize
+            Assert.Equal(Color.FromArgb(200, 200, 200).ToArgb, pair.Channel.GetImage().GetPixel(0, 1).ToArgb)
+            Assert.Equal(25 * 1057, CInt(pair.Channel.GetImageBytes()(640 * 478)))
+            Assert.Equal({CByte(200), CByte(200), CByte(200)}, pair.Channel.GetImage24BPPBytes().Skip(1920).Take(3))
+            pair.Channel.GetImageMode = BackGroundChannel.TransferMode.ImageSize
+            ' A color image of the same size: red 10, 40, green 20, 50, blue 30, 60.
+            pair.Peer.Send(plane(1, 10, 40).Concat(plane(2, 20, 50)).Concat(plane(3, 30, 60)).Concat(endImage).ToArray)
+            Assert.True(WaitFor(Function() images = 2))
+            Assert.Equal(Color.FromArgb(40, 50, 60).ToArgb, pair.Channel.GetImage().GetPixel(0, 1).ToArgb)
+            Assert.Equal((5 << 10) Or (6 << 5) Or 7, CInt(pair.Channel.GetImageBytes()(0)))
+            Assert.Equal({CByte(60), CByte(50), CByte(40)}, pair.Channel.GetImage24BPPBytes().Skip(4).Take(3))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AFailedConnectThrowsAndDisconnectOrDisposeCloseTheSocket()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Dim channel As New BackGroundChannel("127.0.0.1") With {.Port = port}
+        Assert.Throws(Of SocketException)(Sub() channel.Connect())
+        listener = New TcpListener(IPAddress.Loopback, port)
+        listener.Start()
+        Dim messages As New List(Of String)
+        AddHandler channel.DebugInfo, Sub(s) messages.Add(s)
+        ' Connect works after the failure and after Disconnect, and the channel reads the new connection.
+        For Each ending As Action In {New Action(AddressOf channel.Disconnect), New Action(AddressOf channel.Dispose)}
+            channel.Connect()
+            Assert.True(WaitFor(Function() listener.Pending(), 2))
+            Using peer As Socket = listener.AcceptSocket()
+                peer.Send(Packet(&H77))
+                Assert.True(WaitFor(Function() messages.Count > 0, 2))
+                messages.Clear()
+                ending()
+                Assert.True(peer.Poll(2000000, SelectMode.SelectRead) AndAlso peer.Receive(New Byte(0) {}) = 0)
+            End Using
+        Next
+        listener.Stop()
+    End Sub
+
+    <Fact>
     Public Sub CreateBitmapReadsEvenRowsAndStretchBltScalesThem()
         ' One pixel a row, padded to 4 bytes: blue above red.
         Dim hSrc As Integer = CreateCompatibleDC(0)

@@ -22,10 +22,11 @@ Friend Module Helpers
         Return New Byte() {&HAA, CByte(length >> 8), CByte(length And &HFF), type}.Concat(fields).Concat({CByte(13)}).ToArray
     End Function
 
-    ' An image header for image 1: window X1,Y1,X2,Y2 and image format, the rest 0.
+    ' An image header for image 1: window X1,Y1,X2,Y2 and image format, a 640 x 480 CCD, the rest 0.
     Function ImageHeader(ByVal x2 As Byte, ByVal y2 As Byte, ByVal format As Byte) As Byte()
         Dim fields(38) As Byte
         fields(3) = 1 : fields(9) = x2 : fields(11) = y2 : fields(14) = format
+        fields(35) = 2 : fields(36) = 128 : fields(37) = 1 : fields(38) = 224
         Return Packet(&H10, fields)
     End Function
 

@@ -129,7 +129,8 @@ Partial Public Class BackGroundChannel
 
     Public Sub Dispose() Implements System.IDisposable.Dispose
         'clean up socket here.
-
+        If Not bgReceiveTimer Is Nothing Then bgReceiveTimer.Dispose()
+        pbgSocket.Close()
         pbgSocket = Nothing
 
 
@@ -263,6 +264,7 @@ Partial Public Class BackGroundChannel
             If Value = TransferMode.CCDSize Then
                 'Set Unrecieved Black
                 Dim pCRow, pCCol As Integer
+                pBlackBMap = New Bitmap(Math.Max(Me.ImageWidth, 1), Math.Max(Me.ImageHeight, 1))
                 For pCRow = 0 To Me.ImageWidth - 1
                     For pCCol = 0 To Me.ImageHeight - 1
                         pBlackBMap.SetPixel(pCRow, pCCol, Color.Black)
@@ -291,6 +293,7 @@ Partial Public Class BackGroundChannel
         Catch ex As Exception
             Me.Disconnect()
             Console.WriteLine("Connect->" + ex.ToString)
+            Throw
         End Try
 
     End Sub
@@ -306,6 +309,10 @@ Partial Public Class BackGroundChannel
         Catch ex As Exception
 
         End Try
+        ' The timer stops, and the shut socket is closed and replaced, so that Connect works again.
+        If Not bgReceiveTimer Is Nothing Then bgReceiveTimer.Enabled = False
+        pbgSocket.Close()
+        pbgSocket = New System.Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
 
     End Sub
 
@@ -665,6 +672,7 @@ Partial Public Class BackGroundChannel
         pCCDHeight = PeekInt16(pPacketBuffer.head + 40)
 
         ' The images that arrive set how they are drawn; only the menu commands the sensor.
+        Dim tmpMode As ColorMode = pSystemColorMode
         If pImageFormat = 1 Then
             pSystemColorMode = ColorMode.Color
         ElseIf pImageFormat = 4 Then
@@ -672,10 +680,10 @@ Partial Public Class BackGroundChannel
         End If
 
 
-        If tempYSize <> pRows Or tempXSize <> pCols Then
+        If tempYSize <> pRows Or tempXSize <> pCols Or tmpMode <> pSystemColorMode Then
             pRows = tempYSize
             pCols = tempXSize
-            pextraBytes = (pCols * pbytesPerPixel) Mod 4   'padding required for making the data lines same after 4 bytes
+            pextraBytes = (4 - (pCols * pbytesPerPixel) Mod 4) Mod 4   'padding required for making the data lines same after 4 bytes
             pBMStride = (pbytesPerPixel * pCols) + pextraBytes
 
             If Me.SystemColorMode = ColorMode.Color Then
@@ -705,7 +713,7 @@ Partial Public Class BackGroundChannel
         tmpType = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
 
         pCurrentImageID = Me.PeekInt32(pPacketBuffer.head + 3)
-        pCurrentImageName = Me.PeekString(pPacketBuffer.head + 7, tmpLen - 5)
+        pCurrentImageName = Me.PeekString(pPacketBuffer.head + 7, tmpLen - 6)
 
     End Function
 
@@ -735,6 +743,7 @@ Partial Public Class BackGroundChannel
                 For i As Integer = 0 To tempLen - 7
                     pBMData = pPacketBuffer.ByteBuffer(tmpPos + i)
                     pRGBImageBuffer(pCPixLoc * 3 + pBGR) = pBMData
+                    pImageBuffer(pCPixLoc Mod pCols, pCPixLoc \ pCols, 2 - pBGR) = Chr(pBMData)
                     pCPixLoc += 1
                 Next
 
@@ -746,6 +755,7 @@ Partial Public Class BackGroundChannel
                     pRGBImageBuffer(pCPixLoc) = pBMData
                     pRGBImageBuffer(pCPixLoc + 1) = pBMData
                     pRGBImageBuffer(pCPixLoc + 2) = pBMData
+                    pImageBuffer((pCPixLoc \ 3) Mod pCols, pCPixLoc \ 3 \ pCols, 0) = Chr(pBMData)
                     pCPixLoc += 3
                 Next
             End If
@@ -914,7 +924,7 @@ Partial Public Class BackGroundChannel
                                 Green = Red
                                 Blue = Red
                                 tmpColor = Color.FromArgb(Red, Green, Blue)
-                                tmpBmp.SetPixel(pCRow + pAcqWindowY1, pCRow + pAcqWindowY1, tmpColor)
+                                tmpBmp.SetPixel(pCCol + pAcqWindowX1, pCRow + pAcqWindowY1, tmpColor)
                             Next
                         Next
 
@@ -966,6 +976,7 @@ Partial Public Class BackGroundChannel
 
             Select Case Me.GetImageMode
                 Case TransferMode.CCDSize
+                    ReDim tmpImg(Me.ImageWidth * Me.ImageHeight)
 
                     If Me.SystemColorMode = ColorMode.Color Then
 
@@ -976,6 +987,7 @@ Partial Public Class BackGroundChannel
                                 Blue = Asc(pImageBuffer(pCCol, pCRow, 2))
                                 tmpColor = Color.FromArgb(Red, Green, Blue)
                                 tmpBmp.SetPixel(pCCol + pAcqWindowX1, pCRow + pAcqWindowY1, tmpColor)
+                                tmpImg(Me.ImageWidth * (Me.ImageHeight - 1 - pCRow - pAcqWindowY1) + pCCol + pAcqWindowX1) = ((Red >> 3) << 10) Or ((Green >> 3) << 5) Or (Blue >> 3)
                             Next
                         Next
                     Else
@@ -986,7 +998,8 @@ Partial Public Class BackGroundChannel
                                 Green = Red
                                 Blue = Red
                                 tmpColor = Color.FromArgb(Red, Green, Blue)
-                                tmpBmp.SetPixel(pCRow + pAcqWindowY1, pCRow + pAcqWindowY1, tmpColor)
+                                tmpBmp.SetPixel(pCCol + pAcqWindowX1, pCRow + pAcqWindowY1, tmpColor)
+                                tmpImg(Me.ImageWidth * (Me.ImageHeight - 1 - pCRow - pAcqWindowY1) + pCCol + pAcqWindowX1) = ((Red >> 3) << 10) Or ((Red >> 3) << 5) Or (Red >> 3)
                             Next
                         Next
 
@@ -1076,18 +1089,22 @@ Partial Public Class BackGroundChannel
                                 Green = Red
                                 Blue = Red
                                 tmpColor = Color.FromArgb(Red, Green, Blue)
-                                tmpBmp.SetPixel(pCRow + pAcqWindowY1, pCRow + pAcqWindowY1, tmpColor)
+                                tmpBmp.SetPixel(pCCol + pAcqWindowX1, pCRow + pAcqWindowY1, tmpColor)
                             Next
                         Next
 
                     End If
+                    Dim pBMData As Imaging.BitmapData = tmpBmp.LockBits(New Rectangle(0, 0, tmpBmp.Width, tmpBmp.Height), Imaging.ImageLockMode.ReadOnly, Imaging.PixelFormat.Format24bppRgb)
+                    ReDim tmpImg(pBMData.Stride * tmpBmp.Height)
+                    Marshal.Copy(pBMData.Scan0, tmpImg, 0, pBMData.Stride * tmpBmp.Height)
+                    tmpBmp.UnlockBits(pBMData)
 
 
                 Case TransferMode.ImageSize
                     If Me.SystemColorMode = ColorMode.Color Then
 
                         Dim pbytesPerPixel As Integer = 3
-                        Dim pextraBytes As Integer = (pCols * pbytesPerPixel) Mod 4   'padding required for making the data lines same after 4 bytes
+                        Dim pextraBytes As Integer = (4 - (pCols * pbytesPerPixel) Mod 4) Mod 4   'padding required for making the data lines same after 4 bytes
                         Dim pBMStride As Integer = (pbytesPerPixel * pCols) + pextraBytes
 
                         ReDim tmpImg(pBMStride * pRows)
@@ -1103,17 +1120,18 @@ Partial Public Class BackGroundChannel
                         Next
                     Else
 
-                        Dim pbytesPerPixel As Integer = 2
-                        Dim pextraBytes As Integer = (pCols * pbytesPerPixel) Mod 4   'padding required for making the data lines same after 4 bytes
+                        Dim pbytesPerPixel As Integer = 3
+                        Dim pextraBytes As Integer = (4 - (pCols * pbytesPerPixel) Mod 4) Mod 4   'padding required for making the data lines same after 4 bytes
                         Dim pBMStride As Integer = (pbytesPerPixel * pCols) + pextraBytes
 
-                        ReDim tmpImg(pCols * pRows)
+                        ReDim tmpImg(pBMStride * pRows)
                         Dim pBMPos As Integer = 0
                         For pCRow = 0 To pRows - 1
                             For pCCol = 0 To pCols - 1
-                                Red = Asc(pImageBuffer(pCCol, pCRow, 0)) >> 3
-                                tmpImg16 = (Red << 10) Or (Red << 5) Or (Red << 0)  ' 15bit
-                                tmpImg(pCols * (pRows - pCRow) + pCCol) = CType(tmpImg16, Byte)
+                                Red = Asc(pImageBuffer(pCCol, pCRow, 0))
+                                tmpImg(pBMStride * pCRow + 3 * pCCol) = CType(Red, Byte)
+                                tmpImg(pBMStride * pCRow + 3 * pCCol + 1) = CType(Red, Byte)
+                                tmpImg(pBMStride * pCRow + 3 * pCCol + 2) = CType(Red, Byte)
                                 pBMPos += 1
                             Next
                         Next
@@ -1216,7 +1234,7 @@ Partial Public Class BackGroundChannel
         Dim i, j, tempval As Integer
         tempval = 0
         Try
-            For i = length To 0 Step -1
+            For i = length - 1 To 0 Step -1
                 j = BinBytes(startLocation + i)
                 tempval = tempval + (j << (i * 8))
             Next
@@ -1277,7 +1295,7 @@ Partial Public Class BackGroundChannel
     End Function
 
     Private Function PeekString(ByVal offset As Integer, ByVal length As Integer) As String
-        Dim tempStr As String = System.BitConverter.ToString(pPacketBuffer.ByteBuffer, offset, length)
+        Dim tempStr As String = System.Text.Encoding.GetEncoding("ISO-8859-1").GetString(pPacketBuffer.ByteBuffer, offset, length)
         Return tempStr
     End Function
 
