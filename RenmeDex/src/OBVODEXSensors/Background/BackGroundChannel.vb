@@ -365,14 +365,14 @@ Partial Public Class BackGroundChannel
 
 
     Private Function cmd_B(ByVal state As String) As String
-        cmd_B = Chr(Val("&HAA")) + OBVODEXCmdBuf.BinUINT16(2 + state.Length) + "B" + state + Chr(13)
+        cmd_B = Chr(&HAA) + OBVODEXCmdBuf.BinUINT16(2 + state.Length) + "B" + state + Chr(13)
     End Function
 
     Private Function cmd_Bt() As String
         If Me.SystemColorMode = ColorMode.Color Then
-            cmd_Bt = Chr(Val("&HAA")) + OBVODEXCmdBuf.BinUINT16(4) + "Bt" + OBVODEXCmdBuf.BinUINT8(ColorMode.Color) + Chr(13)
+            cmd_Bt = Chr(&HAA) + OBVODEXCmdBuf.BinUINT16(4) + "Bt" + OBVODEXCmdBuf.BinUINT8(ColorMode.Color) + Chr(13)
         Else
-            cmd_Bt = Chr(Val("&HAA")) + OBVODEXCmdBuf.BinUINT16(4) + "Bt" + OBVODEXCmdBuf.BinUINT8(ColorMode.GrayScale) + Chr(13)
+            cmd_Bt = Chr(&HAA) + OBVODEXCmdBuf.BinUINT16(4) + "Bt" + OBVODEXCmdBuf.BinUINT8(ColorMode.GrayScale) + Chr(13)
         End If
 
 
@@ -380,7 +380,7 @@ Partial Public Class BackGroundChannel
     Private Function cmd_BAI() As String
         Dim t As Integer = 0
 
-        cmd_BAI = Chr(Val("&HAA")) + OBVODEXCmdBuf.BinUINT16(15) + "BAI" + OBVODEXCmdBuf.BinUINT16(pWindowX1) + _
+        cmd_BAI = Chr(&HAA) + OBVODEXCmdBuf.BinUINT16(15) + "BAI" + OBVODEXCmdBuf.BinUINT16(pWindowX1) + _
                 OBVODEXCmdBuf.BinUINT16(pWindowY1) + _
                 OBVODEXCmdBuf.BinUINT16(pWindowX2) + _
                 OBVODEXCmdBuf.BinUINT16(pWindowY2) + _
@@ -392,7 +392,7 @@ Partial Public Class BackGroundChannel
 
     Private Function cmd_Bm() As String
 
-        cmd_Bm = Chr(Val("&HAA")) + OBVODEXCmdBuf.BinUINT16(19) + "Bm" + _
+        cmd_Bm = Chr(&HAA) + OBVODEXCmdBuf.BinUINT16(19) + "Bm" + _
             OBVODEXCmdBuf.BinUINT32(100) + _
             OBVODEXCmdBuf.BinUINT32(1) + _
             OBVODEXCmdBuf.BinUINT32(300) + _
@@ -401,7 +401,7 @@ Partial Public Class BackGroundChannel
     End Function
 
     Private Function cmd_BAG(ByVal ProductID As Integer, ByVal SensorID As Integer, ByVal GraphType As Integer) As String
-        cmd_BAG = Chr(Val("&HAA")) + OBVODEXCmdBuf.BinUINT16(9) + "BAG" + _
+        cmd_BAG = Chr(&HAA) + OBVODEXCmdBuf.BinUINT16(9) + "BAG" + _
             OBVODEXCmdBuf.BinINT16(ProductID) + _
             OBVODEXCmdBuf.BinINT16(SensorID) + _
             OBVODEXCmdBuf.BinINT8(GraphType) + Chr(13)
@@ -410,7 +410,7 @@ Partial Public Class BackGroundChannel
     End Function
 
     Private Function cmd_BAH(ByVal ProductID As Integer, ByVal SensorID As Integer, ByVal HistoryType As Integer) As String
-        cmd_BAH = Chr(Val("&HAA")) + OBVODEXCmdBuf.BinUINT16(9) + "BAH" + _
+        cmd_BAH = Chr(&HAA) + OBVODEXCmdBuf.BinUINT16(9) + "BAH" + _
             OBVODEXCmdBuf.BinINT16(ProductID) + _
             OBVODEXCmdBuf.BinINT16(SensorID) + _
             OBVODEXCmdBuf.BinINT8(HistoryType) + Chr(13)
@@ -419,7 +419,7 @@ Partial Public Class BackGroundChannel
     End Function
 
     Private Function cmd_Bm(ByVal AutoDisable As Integer, ByVal Mode As Integer, ByVal PriorityLow As Integer, ByVal PriorityHigh As Integer, ByVal SelectionCriteria As Integer) As String
-        cmd_Bm = Chr(Val("&HAA")) + OBVODEXCmdBuf.BinUINT16(8) + "BM" + _
+        cmd_Bm = Chr(&HAA) + OBVODEXCmdBuf.BinUINT16(8) + "BM" + _
             OBVODEXCmdBuf.BinINT8(AutoDisable) + _
             OBVODEXCmdBuf.BinINT8(Mode) + _
             OBVODEXCmdBuf.BinINT8(PriorityLow) + _
@@ -429,7 +429,7 @@ Partial Public Class BackGroundChannel
     End Function
 
     Private Function cmd_BDG(ByVal ProductID As Integer, ByVal SensorID As Integer, ByVal GraphType As Integer) As String
-        cmd_BDG = Chr(Val("&HAA")) + OBVODEXCmdBuf.BinUINT16(9) + "BAH" + _
+        cmd_BDG = Chr(&HAA) + OBVODEXCmdBuf.BinUINT16(9) + "BAH" + _
             OBVODEXCmdBuf.BinINT16(ProductID) + _
             OBVODEXCmdBuf.BinINT16(SensorID) + _
             OBVODEXCmdBuf.BinINT8(GraphType) + Chr(13)
@@ -437,7 +437,7 @@ Partial Public Class BackGroundChannel
     End Function
 
     Private Function cmd_BDH(ByVal ProductID As Integer, ByVal SensorID As Integer, ByVal HistoryType As Integer) As String
-        cmd_BDH = Chr(Val("&HAA")) + OBVODEXCmdBuf.BinUINT16(9) + "BAH" + _
+        cmd_BDH = Chr(&HAA) + OBVODEXCmdBuf.BinUINT16(9) + "BAH" + _
         OBVODEXCmdBuf.BinINT16(ProductID) + _
         OBVODEXCmdBuf.BinINT16(SensorID) + _
         OBVODEXCmdBuf.BinINT8(HistoryType) + Chr(13)
@@ -445,23 +445,23 @@ Partial Public Class BackGroundChannel
     End Function
 
     Private Function cmd_BP(ByVal ProductID As Integer) As String
-        cmd_BP = Chr(Val("&HAA")) + OBVODEXCmdBuf.BinUINT16(4) + "BP" + _
+        cmd_BP = Chr(&HAA) + OBVODEXCmdBuf.BinUINT16(4) + "BP" + _
         OBVODEXCmdBuf.BinINT16(ProductID) + Chr(13)
     End Function
 
     Private Function cmd_BS(ByVal HoldImage As Integer) As String
-        cmd_BS = Chr(Val("&HAA")) + OBVODEXCmdBuf.BinUINT16(3) + "BS" + _
+        cmd_BS = Chr(&HAA) + OBVODEXCmdBuf.BinUINT16(3) + "BS" + _
         OBVODEXCmdBuf.BinINT8(HoldImage) + Chr(13)
 
     End Function
 
     Private Function cmd_BTT(ByVal ImageID As Integer) As String
-        cmd_BTT = Chr(Val("&HAA")) + OBVODEXCmdBuf.BinUINT16(7) + "BT" + _
+        cmd_BTT = Chr(&HAA) + OBVODEXCmdBuf.BinUINT16(7) + "BT" + _
         OBVODEXCmdBuf.BinINT32(ImageID) + Chr(13)
     End Function
 
     Private Function cmd_BY(ByVal MarkImage As Integer) As String
-        cmd_BY = Chr(Val("&HAA")) + OBVODEXCmdBuf.BinUINT16(5) + "BY" + _
+        cmd_BY = Chr(&HAA) + OBVODEXCmdBuf.BinUINT16(5) + "BY" + _
         OBVODEXCmdBuf.BinINT16(MarkImage) + Chr(13)
 
     End Function
