@@ -486,12 +486,9 @@ Partial Public Class BackGroundChannel
 
 
     Private Sub ProcessPacketOld()
-        Dim strtemp As String
-        Dim pHead, pLen As Integer
+        Dim pHead As Integer
         Dim pTail, pDataLen As Integer
         Dim tmpTime As Date = Date.Now
-        Dim tmpData As String
-        Dim tmpStr As String
         Try
             Do While pPacketSB.Length > 4
                 If pPacketSB(0) = Chr(&HAA) Then
@@ -523,11 +520,7 @@ Partial Public Class BackGroundChannel
 
 
     Private Sub ProcessPacket()
-        Dim strtemp As String
-        Dim pHead, pLen As Integer
         Dim pTail, pDataLen As Integer
-        Dim tmpData As String
-        Dim tmpStr As String
         Try
 
             Do While pPacketBuffer.dataLength > 0
@@ -565,8 +558,6 @@ Partial Public Class BackGroundChannel
 
 
     Private Function GetBGLine() As String
-        Dim templen As Integer
-        Dim tmpStr As String
         Dim tmpTime As Date = Date.Now
 
 
@@ -718,7 +709,7 @@ Partial Public Class BackGroundChannel
     End Function
 
     Private Function ProcessBGImageData() As String
-        Dim pBGR, tempLen, iRowLen As Integer
+        Dim pBGR, tempLen As Integer
         Try
             tempLen = Me.PeekInt16(pPacketBuffer.head)
             Dim tmpType As Integer = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
@@ -749,7 +740,6 @@ Partial Public Class BackGroundChannel
 
             ElseIf Me.SystemColorMode = ColorMode.GrayScale Then
                 Dim tmpPos As Integer = pPacketBuffer.head + 7
-                Dim pGrayData As Integer
                 For i As Integer = 0 To tempLen - 7
                     pBMData = pPacketBuffer.ByteBuffer(tmpPos + i)
                     pRGBImageBuffer(pCPixLoc) = pBMData
@@ -767,7 +757,7 @@ Partial Public Class BackGroundChannel
     End Function
 
     Private Function ProcessBGImageDataWorking() As String
-        Dim pBGR, tempLen, iRowLen As Integer
+        Dim pBGR, tempLen As Integer
         Try
             tempLen = OBVODEXCmdBuf.PullValue(pPacketSB, OBVODEXCmdBuf.ByteSize.UINT16)
             Dim tmpType As Integer = OBVODEXCmdBuf.PullValue(pPacketSB, OBVODEXCmdBuf.ByteSize.UINT8)
@@ -818,7 +808,7 @@ Partial Public Class BackGroundChannel
     End Function
 
     Private Function ProcessBGImageDataOld() As String
-        Dim i, tempLen, iRowLen As Integer
+        Dim i, tempLen As Integer
         Try
             tempLen = OBVODEXCmdBuf.PullValue(pPacketSB, OBVODEXCmdBuf.ByteSize.UINT16)
             Dim tmpType As Integer = OBVODEXCmdBuf.PullValue(pPacketSB, OBVODEXCmdBuf.ByteSize.UINT8)
@@ -898,7 +888,6 @@ Partial Public Class BackGroundChannel
         Dim tmpBmp As New Bitmap(Me.ImageWidth, Me.ImageHeight)
         Dim tmpColor As Color
         Dim t1 As Date = Date.Now
-        Dim tmpXfr As Integer
         Dim pCCol, pCRow As Integer
         Try
 
@@ -968,7 +957,6 @@ Partial Public Class BackGroundChannel
         Dim tmpBmp As New Bitmap(Me.ImageWidth, Me.ImageHeight)
         Dim tmpColor As Color
         Dim t1 As Date = Date.Now
-        Dim tmpXfr As Integer
         Dim tmpImg() As Short
         Dim tmpImg16 As Short
         Dim pCCol, pCRow As Integer
@@ -1061,9 +1049,7 @@ Partial Public Class BackGroundChannel
         Dim tmpBmp As New Bitmap(Me.ImageWidth, Me.ImageHeight)
         Dim tmpColor As Color
         Dim t1 As Date = Date.Now
-        Dim tmpXfr As Integer
         Dim tmpImg() As Byte
-        Dim tmpImg16 As Short
         Dim pCCol, pCRow As Integer
         Try
 
@@ -1154,7 +1140,6 @@ Partial Public Class BackGroundChannel
 
     Private Sub bgReceiveTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bgReceiveTimer.Tick
         Try
-            Dim tmpbyte(), tmpbyte2 As Integer
             Dim chanAvailable As Integer
             Dim x As Integer = 0
             Dim y As Integer = 0
@@ -1203,9 +1188,9 @@ Partial Public Class BackGroundChannel
     End Sub
 
     Private Function ParseHexString(ByVal HexStr As String) As String
-        Dim tmpLen, pHead, pTail As Integer
+        Dim pHead, pTail As Integer
         Dim tmpStr As String
-        Dim tmpPos1, tmpPos2, tmpPos, tmpLoc As Integer
+        Dim tmpPos1, tmpPos2, tmpPos As Integer
         tmpPos1 = HexStr.IndexOf("A8")
         tmpPos2 = HexStr.IndexOf("A9")
         pHead = HexStr.IndexOf("3F")
