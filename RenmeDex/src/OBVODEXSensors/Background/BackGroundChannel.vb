@@ -558,14 +558,7 @@ Partial Public Class BackGroundChannel
 
 
     Private Function GetBGLine() As String
-        Dim tmpTime As Date = Date.Now
-
-
         Try
-
-            'For debugging.
-            Dim tmpLen As Integer = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
-            Dim tmp As PacketTypes = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
 
             Select Case pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
                 Case PacketTypes.PacketHeader
@@ -617,11 +610,7 @@ Partial Public Class BackGroundChannel
 
 
     Private Function ProcessBGPacketHeader() As String
-        Dim tmpLen As Integer
-        Dim tmpType As Integer
         t1 = Date.Now
-        tmpLen = Me.PeekInt16(pPacketBuffer.head)
-        tmpType = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
 
         pCurrentImageID = Me.PeekInt32(pPacketBuffer.head + 3)
         pAcquisitionTime = Me.PeekInt32(pPacketBuffer.head + 7)
@@ -636,12 +625,6 @@ Partial Public Class BackGroundChannel
     End Function
 
     Private Function ProcessBGImageHeader() As String
-        Dim tmpLen As Integer
-        Dim tmpType As Integer
-
-        tmpLen = Me.PeekInt16(pPacketBuffer.head)
-        tmpType = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
-
         pCurrentImageID = Me.PeekInt32(pPacketBuffer.head + 3)
         pWindowX1 = Me.PeekInt16(pPacketBuffer.head + 7)
         pWindowY1 = Me.PeekInt16(pPacketBuffer.head + 9)
@@ -699,9 +682,7 @@ Partial Public Class BackGroundChannel
 
     Private Function ProcessBGImageName() As String
         Dim tmpLen As Integer
-        Dim tmpType As Integer
         tmpLen = Me.PeekInt16(pPacketBuffer.head)
-        tmpType = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
 
         pCurrentImageID = Me.PeekInt32(pPacketBuffer.head + 3)
         pCurrentImageName = Me.PeekString(pPacketBuffer.head + 7, tmpLen - 6)
@@ -712,7 +693,6 @@ Partial Public Class BackGroundChannel
         Dim pBGR, tempLen As Integer
         Try
             tempLen = Me.PeekInt16(pPacketBuffer.head)
-            Dim tmpType As Integer = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
             pCurrentImageID = Me.PeekInt32(pPacketBuffer.head + 3)
 
             If pImageFormat = 1 Then
@@ -845,12 +825,6 @@ Partial Public Class BackGroundChannel
     End Function
 
     Private Function ProcessBGImageEndImage() As String
-        Dim tmpLen As Integer
-        Dim tmpType As Integer
-
-        tmpLen = Me.PeekInt16(pPacketBuffer.head)
-        tmpType = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
-
         pCurrentImageID = Me.PeekInt32(pPacketBuffer.head + 3)
         pCCol = 0
         pCRow = 0
@@ -859,15 +833,7 @@ Partial Public Class BackGroundChannel
     End Function
 
     Private Function ProcessBGImageEnd() As String
-        Dim tmpLen As Integer
-        Dim tmpType As Integer
-        Static lastImageID As Integer
-
-        tmpLen = Me.PeekInt16(pPacketBuffer.head)
-        tmpType = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
         pCurrentImageID = Me.PeekInt32(pPacketBuffer.head + 3)
-
-        lastImageID = pCurrentImageID
 
         RaiseEvent OnImage(pCurrentImageID)
 
