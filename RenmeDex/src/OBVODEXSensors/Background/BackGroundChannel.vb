@@ -108,7 +108,7 @@ Partial Public Class BackGroundChannel
         pPacketBuffer.head = 0
         pPacketBuffer.tail = 0
         pPacketBuffer.buffersize = 64000
-        pPacketBuffer.spaceAvailable = 64000
+        pPacketBuffer.spaceAvailable = pPacketBuffer.buffersize
         pPacketBuffer.dataLength = 0
         ReDim pPacketBuffer.ByteBuffer(pPacketBuffer.buffersize)
 
@@ -265,9 +265,9 @@ Partial Public Class BackGroundChannel
                 'Set Unrecieved Black
                 Dim pCRow, pCCol As Integer
                 pBlackBMap = New Bitmap(Math.Max(Me.ImageWidth, 1), Math.Max(Me.ImageHeight, 1))
-                For pCRow = 0 To Me.ImageWidth - 1
-                    For pCCol = 0 To Me.ImageHeight - 1
-                        pBlackBMap.SetPixel(pCRow, pCCol, Color.Black)
+                For pCCol = 0 To Me.ImageWidth - 1
+                    For pCRow = 0 To Me.ImageHeight - 1
+                        pBlackBMap.SetPixel(pCCol, pCRow, Color.Black)
                     Next
                 Next
             End If
@@ -592,20 +592,20 @@ Partial Public Class BackGroundChannel
     End Function
 
     Private Function GetBGLine(ByVal PType As PacketTypes) As String
-        Dim tmiString As String
+        Dim tmpString As String
         Dim tmpInt As Integer
         Dim pPos As Integer = pPacketData.IndexOf(Chr(&HAA), 0)
-        tmiString = String.Empty
+        tmpString = String.Empty
 
-        Do While pPos >= 0 And tmiString.Length = 0
+        Do While pPos >= 0 And tmpString.Length = 0
             tmpInt = OBVODEXCmdBuf.BinaryToInt(pPacketData.Substring(pPos + 1, 2))
             If pPacketData(pPos + 3) = Chr(PType) Then
-                tmiString = pPacketData.Substring(pPos + 4, tmpInt - 1)
+                tmpString = pPacketData.Substring(pPos + 4, tmpInt - 1)
                 pPacketData.Remove(pPos, tmpInt + 3)
             End If
             pPos = pPacketData.IndexOf(Chr(&HAA), pPos + 1)
         Loop
-        GetBGLine = tmiString
+        GetBGLine = tmpString
     End Function
 
 
@@ -1065,9 +1065,9 @@ Partial Public Class BackGroundChannel
                                 Red = Asc(Me.pImageBuffer(pCCol, pCRow, 0))
                                 Green = Asc(pImageBuffer(pCCol, pCRow, 1))
                                 Blue = Asc(pImageBuffer(pCCol, pCRow, 2))
-                                tmpImg(pBMStride * pCRow + 3 * pCCol) = CType(Blue, Byte)
-                                tmpImg(pBMStride * pCRow + 3 * pCCol + 1) = CType(Green, Byte)
-                                tmpImg(pBMStride * pCRow + 3 * pCCol + 2) = CType(Red, Byte)
+                                tmpImg(pBMStride * pCRow + 3 * pCCol) = Blue
+                                tmpImg(pBMStride * pCRow + 3 * pCCol + 1) = Green
+                                tmpImg(pBMStride * pCRow + 3 * pCCol + 2) = Red
                             Next
                         Next
                     Else
@@ -1081,9 +1081,9 @@ Partial Public Class BackGroundChannel
                         For pCRow = 0 To pRows - 1
                             For pCCol = 0 To pCols - 1
                                 Red = Asc(pImageBuffer(pCCol, pCRow, 0))
-                                tmpImg(pBMStride * pCRow + 3 * pCCol) = CType(Red, Byte)
-                                tmpImg(pBMStride * pCRow + 3 * pCCol + 1) = CType(Red, Byte)
-                                tmpImg(pBMStride * pCRow + 3 * pCCol + 2) = CType(Red, Byte)
+                                tmpImg(pBMStride * pCRow + 3 * pCCol) = Red
+                                tmpImg(pBMStride * pCRow + 3 * pCCol + 1) = Red
+                                tmpImg(pBMStride * pCRow + 3 * pCCol + 2) = Red
                                 pBMPos += 1
                             Next
                         Next
