@@ -27,7 +27,7 @@ Public Class Form1
         Application.Run(New Form1())
     End Sub
 
-    Friend WithEvents DVTSID As RenmeDex.OBVODEXSensors.Background.BackGroundChannel
+    Friend WithEvents DVTSID As BackGroundChannel
 
     Private WithEvents br As Browser 'Browsing
 
@@ -43,7 +43,7 @@ Public Class Form1
 
     Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Set up backgroud channel.
-        DVTSID = New RenmeDex.OBVODEXSensors.Background.BackGroundChannel
+        DVTSID = New BackGroundChannel
         ' A channel exists from load on, so the menu handlers have an object to set before any
         ' connect.
         MenuColorModeGrayscale.Checked = True
@@ -77,7 +77,7 @@ Public Class Form1
 
             ' The combo index lines up with listSys because BrowseAck adds the items in array
             ' order; the button is enabled only after a selection.
-            DVTSID = New RenmeDex.OBVODEXSensors.Background.BackGroundChannel(listSys(cmbSystems.SelectedIndex).m_strIP)
+            DVTSID = New BackGroundChannel(listSys(cmbSystems.SelectedIndex).m_strIP)
             ' A sensor that cannot be reached is named, and the button stays Connect.
             Try
                 DVTSID.Connect()
@@ -92,9 +92,9 @@ Public Class Form1
             MenuColorModeGrayscale_Click(MenuColorModeGrayscale, EventArgs.Empty)
             DVTSID.StartBackgroundImageTransfers()
             ' The placeholder bitmap stays on screen until the first OnImage arrives.
-            PictureBox1.Width = b.Width
-            PictureBox1.Height = b.Height
-            PictureBox1.Image = b
+            PictureBox1.Width = placeholder.Width
+            PictureBox1.Height = placeholder.Height
+            PictureBox1.Image = placeholder
 
             btConnect.Text = "Disconnect"
 
@@ -141,22 +141,11 @@ Public Class Form1
                     hSrc = CreateCompatibleDC(0)
                     hSrc1 = CreateCompatibleDC(0)
                     hDCM = GetDC(0)
-                    Dim pColsW As Integer = 160
-                    Dim pColsH As Integer = 120
-                    ' The source size comes from the channel, replacing the 160 x 120 defaults;
-                    ' CreateBitmap and StretchBlt must use the same width and height as the image
-                    ' bytes.
-                    pColsW = DVTSID.pCols
-                    pColsH = DVTSID.pRows
+                    ' The source size comes from the channel; CreateBitmap and StretchBlt must use
+                    ' the same width and height as the image bytes.
+                    Dim pColsW As Integer = DVTSID.pCols
+                    Dim pColsH As Integer = DVTSID.pRows
 
-
-                    Dim rawDataSize As Integer
-                    Dim mod_Size As Integer
-                    Dim BytesPerPixel As Integer = 3
-
-
-                    mod_Size = (pColsW * BytesPerPixel) Mod 4  '2 dwords i.e 4
-                    rawDataSize = (BytesPerPixel * pColsW) + mod_Size
                     Dim b() As Byte
                     b = DVTSID.GetImage24BPPByteArray()
                     ' The new bitmap is 24 bits per pixel, one plane, pColsW x pColsH, filled from
@@ -179,7 +168,7 @@ Public Class Form1
 
                     ' hDest must already be selected into hSrc; the whole source rectangle is
                     ' stretched over the whole of hbit.
-                    RenmeDex.OBVODEXSensors.GDI.DVTGDI.StretchBlt(hbit.hMemoryDC, 0, 0, hbit.cx, hbit.cy, hSrc, 0, 0, pColsW, pColsH, SRCCOPY)
+                    StretchBlt(hbit.hMemoryDC, 0, 0, hbit.cx, hbit.cy, hSrc, 0, 0, pColsW, pColsH, SRCCOPY)
 
                     'Display result picture
                     PictureBox1.Width = bmp.Width
@@ -203,16 +192,16 @@ Public Class Form1
 
                     Dim bmp As New Bitmap(240, 180)
                     Dim hbit As GDIInternals.OpenNETCF.GDIInternals.InMemoryBitmap
-                    hbit = GDIInternals.OpenNETCF.GDIInternals.BitmapHandler.GetInMemoryBitmap(b)
+                    hbit = GDIInternals.OpenNETCF.GDIInternals.BitmapHandler.GetInMemoryBitmap(placeholder)
 
                     Dim hbit2 As GDIInternals.OpenNETCF.GDIInternals.InMemoryBitmap
                     hbit2 = GDIInternals.OpenNETCF.GDIInternals.BitmapHandler.GetInMemoryBitmap(bmp)
 
 
                     GDIInternals.OpenNETCF.GDIInternals.BitmapHandler.SetBitmap(hbit, bAryI)   'Using this funtion from the original image courtesy OpenNetCF.org
-                    PictureBox1.Width = b.Width
-                    PictureBox1.Height = b.Height
-                    PictureBox1.Image = b
+                    PictureBox1.Width = placeholder.Width
+                    PictureBox1.Height = placeholder.Height
+                    PictureBox1.Image = placeholder
 
                     txDebug.Text = ""
                     txDebug.Text = DVTSID.DebugString
@@ -306,7 +295,7 @@ Public Class Form1
     ''' This field is loaded when the form is constructed, so a missing ColorSixteenth.bmp fails
     ''' before the form shows.
     ''' </summary>
-    Dim b As New Bitmap(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName), "ColorSixteenth.bmp"))
+    Dim placeholder As New Bitmap(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName), "ColorSixteenth.bmp"))
 
     Private Sub br_BrowseAck(ByVal NumSys As Integer, ByVal systems() As SIS) Handles br.BrowseAck
         cmbSystems.Items.Clear()
