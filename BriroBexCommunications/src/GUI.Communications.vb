@@ -9,7 +9,7 @@ Public Class StateObject
     ' Size of receive buffer.
     Public BufferSize As Integer = 102400 * 4
     ' Receive buffer.
-    Public buffer(102400 * 4) As Byte
+    Public buffer(BufferSize) As Byte
     ' Received data string.
     Public sb As New StringBuilder()
 

@@ -5,7 +5,7 @@ Public Class StateObject
     ' Size of receive buffer.
     Public BufferSize As Integer = 2048
     ' Receive buffer.
-    Public buffer(2048) As Byte
+    Public buffer(BufferSize) As Byte
     ' Received data string.
     Public sb As New Text.StringBuilder
 End Class
