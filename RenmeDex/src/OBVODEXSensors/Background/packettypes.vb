@@ -76,13 +76,13 @@ Partial Public Class BackGroundChannel
 
     Public Enum ImagerType As Byte
         p640x480 = 0
-        p1280x124 = 1
+        p1280x1024 = 1
     End Enum
 
     Enum ImageSizeEnum As Integer
         FullSize = 0
         QuarterSize = 1
-        EigthSize = 2
+        EighthSize = 2
     End Enum
 
     Enum ImageQPriorityEnum As Integer
