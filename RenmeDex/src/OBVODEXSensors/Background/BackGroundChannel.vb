@@ -853,7 +853,6 @@ Partial Public Class BackGroundChannel
         Dim Red, Green, Blue As Integer
         Dim tmpBmp As New Bitmap(Me.ImageWidth, Me.ImageHeight)
         Dim tmpColor As Color
-        Dim t1 As Date = Date.Now
         Dim pCCol, pCRow As Integer
         Try
 
@@ -922,7 +921,6 @@ Partial Public Class BackGroundChannel
         Dim Red, Green, Blue As Integer
         Dim tmpBmp As New Bitmap(Me.ImageWidth, Me.ImageHeight)
         Dim tmpColor As Color
-        Dim t1 As Date = Date.Now
         Dim tmpImg() As Short
         Dim tmpImg16 As Short
         Dim pCCol, pCRow As Integer
@@ -1014,7 +1012,6 @@ Partial Public Class BackGroundChannel
         Dim Red, Green, Blue As Integer
         Dim tmpBmp As New Bitmap(Me.ImageWidth, Me.ImageHeight)
         Dim tmpColor As Color
-        Dim t1 As Date = Date.Now
         Dim tmpImg() As Byte
         Dim pCCol, pCRow As Integer
         Try
